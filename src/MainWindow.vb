@@ -596,7 +596,7 @@ Public Class MainWindow
         Dim l_is_exit As Boolean = False
         Try
             Dim l_process = Process.GetProcessById(Config.ParentProcessID)
-            If (l_process Is Nothing OrElse l_process.StartInfo.FileName.ToLower() = Config.ParentProcessFileName.ToLower()) Then
+            If (l_process Is Nothing OrElse l_process.HasExited OrElse l_process.StartInfo.FileName.ToLower() = Config.ParentProcessFileName.ToLower()) Then
                 l_is_exit = True
             Else
                 l_is_exit = False

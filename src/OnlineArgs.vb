@@ -1,5 +1,5 @@
 Imports System.IO
-Imports Apowersoft.CommUtilities
+Imports Zenvitor.CommUtilities
 ''' <summary>
 ''' Holds the launch arguments a companion launcher passes in encrypted form, decrypted and split
 ''' into key/value pairs.

@@ -1,5 +1,5 @@
-Imports Apowersoft
-Imports Apowersoft.CommUtilities
+Imports Zenvitor
+Imports Zenvitor.CommUtilities
 
 ''' <summary>
 ''' Shared wrapper around the account and licensing toolkit. Status members return False or empty
