@@ -1,9 +1,5 @@
 ' Stand-in for the vendor's common utilities library (Zenvitor.CommUtilities): data and log folders,
 ' the log, small helpers, the parent-window messages and drawing helpers the program calls.
-Imports System.Runtime.InteropServices
-Imports System.Drawing.Drawing2D
-Imports System.Text
-Imports System.Text.RegularExpressions
 
 Namespace Zenvitor.CommUtilities
 
@@ -133,7 +129,7 @@ Namespace Zenvitor.CommUtilities
         ''' callback returns True, or once when repeats is False.
         ''' </summary>
         Public Shared Sub ScheduledTimerWithInterval(interval As Integer, repeats As Boolean, callback As Func(Of Long, Boolean))
-            Dim timer As New Timer With {.Interval = interval}
+            Dim timer As New Windows.Forms.Timer With {.Interval = interval}
             Dim total As Long = 0
             AddHandler timer.Tick, Sub()
                                        total += interval

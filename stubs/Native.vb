@@ -28,8 +28,7 @@ Namespace Zenvitor.CommUtilities.Native
     End Class
 
     Public Class CommWindowInfo
-        Public Property Handle As IntPtr
-        Public Property Icon As Icon
+        Inherits CommUtilities.CommWindowInfo
     End Class
 
     Public Class CommAppInfo

@@ -1,9 +1,6 @@
 ' Stand-in for the vendor's cloud conversion client (ZenvitorPDFUtils). The conversion server is a
 ' renderer and is not rebuilt: Convert checks its input, reports progress and writes, where the
 ' service would, a short text naming the action, the source, the options and the client identity.
-Imports System.Text
-Imports System.Threading
-Imports ZenvitorPDFUtils.Processors
 
 Namespace ZenvitorPDFUtils
 

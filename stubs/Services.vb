@@ -1,7 +1,6 @@
 ' Stand-ins for the vendor's services reached through the common utilities library
 ' (Zenvitor.CommUtilities): feedback and usage reports are kept in local files under the data
 ' folder; the update and advertisement services are plain: they only log what they were asked.
-Imports Newtonsoft.Json
 
 Namespace Zenvitor.CommUtilities
 
