@@ -18,8 +18,7 @@ Public Class ConversionTests
             Dim source = Pdf(app.Home, "report.pdf")
             Dim output = Path.Combine(app.Home, "out")
             app.Send(Action05("pdf-to-word", source, $",""d"":""{output}"""))
-            Assert.True(RunningProgram.WaitFor(Function() File.Exists(Path.Combine(output, "report.docx"))))
-            Assert.Contains($"source: {source}", File.ReadAllText(Path.Combine(output, "report.docx")))
+            Assert.Contains($"source: {source}", RunningProgram.ReadWritten(Path.Combine(output, "report.docx")))
             Assert.Equal(2, MessageTests.Count(app.Log(), "trial reminder window shown"))
         End Using
     End Sub
@@ -28,9 +27,7 @@ Public Class ConversionTests
     Public Sub FromPdfWithoutOutputFolderWritesToTheTempFolderInTheParentsLanguage()
         Using app = New RunningProgram(Function(pid) $"plang={CommProduct.LangCode.French}&pptr=1&pid={pid}").Started()
             app.Send(Action05("pdf-to-text", Pdf(app.Home, "notes.pdf")))
-            Dim output = Path.Combine(app.TempOutputFolder, "notes.txt")
-            Assert.True(RunningProgram.WaitFor(Function() File.Exists(output)))
-            Assert.Contains("appLangCode: fr", File.ReadAllText(output))
+            Assert.Contains("appLangCode: fr", RunningProgram.ReadWritten(Path.Combine(app.TempOutputFolder, "notes.txt")))
         End Using
     End Sub
 

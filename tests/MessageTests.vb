@@ -32,9 +32,8 @@ Public Class MessageTests
     Public Sub Action03SubmitsTheLogFiles()
         Using app = New RunningProgram().Started()
             app.Send("action03{""id"":""3""}")
-            Dim feedback = Path.Combine(app.DataFolder, "Feedback")
-            Assert.True(RunningProgram.WaitFor(Function() Directory.Exists(feedback)))
-            Assert.Contains("CommUtilities.log", Directory.GetFiles(Directory.GetDirectories(feedback).Single()).Select(AddressOf Path.GetFileName))
+            Assert.True(RunningProgram.WaitFor(Function() app.Log().Contains("Feedback submitted")))
+            Assert.Contains("CommUtilities.log", Directory.GetFiles(Directory.GetDirectories(Path.Combine(app.DataFolder, "Feedback")).Single()).Select(AddressOf Path.GetFileName))
         End Using
     End Sub
 
@@ -62,9 +61,7 @@ Public Class MessageTests
     Public Sub Action07SumsNumbersAndJoinsOtherValuesInTheUpload()
         Using app = New RunningProgram().Started()
             app.Send("action07{""id"":""7"",""open"":""2"",""tool"":""ocr""}", "action07{""id"":""8"",""open"":""2"",""tool"":""ocr""}")
-            Dim report = Path.Combine(app.DataFolder, "report.jsonl")
-            Assert.True(RunningProgram.WaitFor(Function() File.Exists(report)))
-            Assert.Contains("""behavior"":{""open"":4,""tool"":""ocrocr""}}", File.ReadAllText(report))
+            Assert.Contains("""behavior"":{""open"":4,""tool"":""ocrocr""}}", RunningProgram.ReadWritten(Path.Combine(app.DataFolder, "report.jsonl")))
         End Using
     End Sub
 

@@ -63,6 +63,12 @@ Public Class RunningProgram
         File.AppendAllText(Path.Combine(DataFolder, "client"), String.Join(vbLf, lines) & vbLf)
     End Sub
 
+    ''' <summary>The text of a file once it has been written.</summary>
+    Public Shared Function ReadWritten(file As String) As String
+        Assert.True(WaitFor(Function() IO.File.Exists(file) AndAlso New FileInfo(file).Length > 0), $"{file} not written")
+        Return IO.File.ReadAllText(file)
+    End Function
+
     Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 30) As Boolean
         Dim deadline = DateTime.Now.AddSeconds(seconds)
         While Not condition()
