@@ -442,14 +442,14 @@ Public Class MainWindow
                 End Try
             End If
 
-            While True
+            For l_try = 1 To 10
                 Try
                     IO.File.WriteAllText(l_ShortContent_FullPath, l_sb.ToString())
-                    Exit While
-                Catch ex As Exception
-
+                    Exit For
+                Catch ex As Exception When l_try < 10
+                    Thread.Sleep(100)
                 End Try
-            End While
+            Next
         Catch
         End Try
     End Sub
@@ -554,13 +554,14 @@ Public Class MainWindow
                     End Try
                 End If
 
-                While True
+                For l_try = 1 To 10
                     Try
                         IO.File.WriteAllText(l_url_file, CommInfo.UrlInfo.Order)
-                        Exit While
-                    Catch ex As Exception
+                        Exit For
+                    Catch ex As Exception When l_try < 10
+                        Thread.Sleep(100)
                     End Try
-                End While
+                Next
             Finally
                 CommInfo.UrlInfo.Order = l_order
             End Try
@@ -596,7 +597,7 @@ Public Class MainWindow
         Dim l_is_exit As Boolean = False
         Try
             Dim l_process = Process.GetProcessById(Config.ParentProcessID)
-            If (l_process Is Nothing OrElse l_process.HasExited OrElse l_process.StartInfo.FileName.ToLower() = Config.ParentProcessFileName.ToLower()) Then
+            If (l_process Is Nothing OrElse l_process.HasExited OrElse Path.Combine(Application.StartupPath, l_process.ProcessName + ".exe").ToLower() <> Config.ParentProcessFileName.ToLower()) Then
                 l_is_exit = True
             Else
                 l_is_exit = False

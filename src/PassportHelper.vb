@@ -261,13 +261,13 @@ Public Class PassportHelper
 
     Public Shared ReadOnly Property UserEmail() As String
         Get
-            Return If(IsCommNative, Native.Passport.Passport.Instance.Email, False)
+            Return If(IsCommNative, Native.Passport.Passport.Instance.Email, "")
         End Get
     End Property
 
     Public Shared ReadOnly Property UserIdentityToken() As String
         Get
-            Return If(IsCommNative, Native.Passport.Passport.Instance.UserIdentityToken, False)
+            Return If(IsCommNative, Native.Passport.Passport.Instance.UserIdentityToken, "")
         End Get
     End Property
 

@@ -224,7 +224,7 @@ Public Class PdfToXXX
             .InterpolationMode = InterpolationMode.HighQualityBicubic
             .PixelOffsetMode = PixelOffsetMode.Half
             ' The form has no border, so it draws its own outline.
-            .DrawRectangle(Pens.Black, 0, 0, Width, Height)
+            .DrawRectangle(Pens.Black, 0, 0, Width - 1, Height - 1)
         End With
     End Sub
 
@@ -273,10 +273,12 @@ Public Class PdfToXXX
     End Sub
 
     Private Sub BW_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
-        ' Result is set only when DoWork finished without an exception. A cancel or an error
-        ' leaves it Nothing, and FormClosed then shows and opens nothing.
+        ' An exception from DoWork becomes a failed Result, which FormClosed logs and shows. A
+        ' cancel leaves it Nothing, and FormClosed then shows and opens nothing.
         If Not e.Cancelled And e.Error Is Nothing Then
             Result = CType(e.Result, ProcessResult)
+        ElseIf e.Error IsNot Nothing Then
+            Result = New ProcessResult With {.State = EnumState.Failed, .Exception = e.Error}
         End If
 
         ' After a user cancel the form is already closing, and after disposal its controls cannot

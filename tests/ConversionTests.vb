@@ -65,14 +65,15 @@ Public Class ConversionTests
     End Sub
 
     <Theory>
-    <InlineData("pdf-to-word", "letter", "IO.InvalidDataException: Not a PDF file")>
-    <InlineData("pdf-to-foo", "%PDF-1.4", "NotSupportedException: Unknown action")>
-    Public Sub FailedConversionShowsTheError(action As String, content As String, failure As String)
+    <InlineData("pdf-to-word", "letter", "", "System.IO.InvalidDataException: Not a PDF file")>
+    <InlineData("pdf-to-foo", "%PDF-1.4", "", "System.NotSupportedException: Unknown action")>
+    <InlineData("ocr2", "%PDF-1.4", ",""l"":""en\de""", "Newtonsoft.Json.JsonReaderException")>
+    Public Sub FailedConversionShowsTheError(action As String, content As String, more As String, failure As String)
         Using app = New RunningProgram().Started()
             Dim source = Path.Combine(app.Home, "in.pdf")
             File.WriteAllText(source, content)
-            app.Send(Action05(action, source))
-            Assert.True(RunningProgram.WaitFor(Function() app.Log().Contains("[ERROR] System." & failure)))
+            app.Send(Action05(action, source, more))
+            Assert.True(RunningProgram.WaitFor(Function() app.Log().Contains("[ERROR] " & failure)))
         End Using
     End Sub
 

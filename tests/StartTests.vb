@@ -14,6 +14,18 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub StartsAndTakesMessagesWhenUrlAndCacheCannotBeWritten()
+        Using app As New RunningProgram()
+            Directory.CreateDirectory(Path.Combine(app.DataFolder, "url"))
+            Directory.CreateDirectory(Path.Combine(app.DataFolder, "cache"))
+            app.Started()
+            Assert.True(RunningProgram.WaitFor(Function() app.Output().Contains("dormemex:status00:")), "stopped at url")
+            app.Send("action06{""id"":""6""}")
+            Assert.True(RunningProgram.WaitFor(Function() app.Log().Contains("purchase window shown")), "stopped at cache")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ExitsWithoutPDFArgs()
         Using app As New RunningProgram(Function(pid) Nothing)
             Assert.True(app.Program.WaitForExit(15000))
