@@ -44,7 +44,7 @@ Public Class Config
         End Get
     End Property
 
-    Public Shared Event OnLaunageChanged(ByVal lang As String)
+    Public Shared Event OnLanguageChanged(ByVal lang As String)
     Public Shared ReadOnly Property AppLanguage() As String
         Get
             Return Native.Lang.GetLangName(ParentLang)
@@ -93,7 +93,7 @@ Public Class Config
     Public Shared Property ParentLang() As String
         Get
             ' GetLangName receives these exact strings, so editing one changes what AppLanguage
-            ' and OnLaunageChanged report.
+            ' and OnLanguageChanged report.
             Select Case m_parent_lang
                 Case CommProduct.LangCode.French
                     Return "fr"
@@ -140,7 +140,7 @@ Public Class Config
             m_parent_lang = value
             ' Fires on every assignment, even when the value is unchanged, and passes the name for
             ' the mapped short code, not the raw value.
-            RaiseEvent OnLaunageChanged(Native.Lang.GetLangName(ParentLang))
+            RaiseEvent OnLanguageChanged(Native.Lang.GetLangName(ParentLang))
         End Set
     End Property
 

@@ -134,7 +134,7 @@ Public Class PassportHelper
         End If
 
         ' Handle language changed event
-        AddHandler Config.OnLaunageChanged, _
+        AddHandler Config.OnLanguageChanged, _
             Sub(lang As String)
                 CommUtilities.Lang.CurrentLanguageName = lang
                 InitLimited()
@@ -275,7 +275,7 @@ Public Class PassportHelper
     ''' "is_trial" and "is_expired" always carry the same value. "gaid" and "hardware_id" are added
     ''' in every mode, so without the native layer they are the only keys.
     ''' </summary>
-    Public Shared ReadOnly Property ToDictory2 As Dictionary(Of String, Object)
+    Public Shared ReadOnly Property ToDictionary As Dictionary(Of String, Object)
         Get
             Dim result As New Dictionary(Of String, Object)
             If IsCommNative Then
