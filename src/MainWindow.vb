@@ -388,12 +388,12 @@ Public Class MainWindow
             Dim l_end_time As String = Nothing
             If (m_launched_by_online) Then
                 l_user_email = If(l_user_email, "online@vendor.example")
-                l_start_time = CStr(1577836800)
+                l_start_time = "1577836800"
                 l_end_time = New DateTime(2025, 1, 1).ToLocalTime().ToString()
             ElseIf (l_is_registered) Then
                 If (l_is_registered_with_actkey) Then
                     l_user_email = If(l_user_email, "key@vendor.example")
-                    l_start_time = CStr(1577836800)
+                    l_start_time = "1577836800"
                     l_end_time = New DateTime(2025, 1, 1).ToLocalTime().ToString()
                 End If
             End If
@@ -410,41 +410,36 @@ Public Class MainWindow
             End If
             SendMessage(l_status + ":" + l_user_email)
 
-            Dim l_UserName As String = l_user_email
-
             Dim l_ActiveTime As Double
             Dim l_ActivatedDateTime As DateTime = New DateTime(1970, 1, 1).ToLocalTime()
             Dim l_ExpiredDateTime As DateTime
-            Dim l_StartTime As String
             Dim l_start_time_str = If(String.IsNullOrEmpty(PassportHelper.ActivatedDate), l_start_time, PassportHelper.ActivatedDate)
             Dim l_activationTime As DateTime = l_ActivatedDateTime.AddSeconds(If(Double.TryParse(l_start_time_str, l_ActiveTime), l_ActiveTime, 0.0))
-            l_StartTime = l_activationTime.ToString("yyyy-MM-dd")
-            Dim l_EndTime As String
+            Dim l_StartTime As String = l_activationTime.ToString("yyyy-MM-dd")
             Dim l_expire_date_time As DateTime = If(DateTime.TryParse(If(String.IsNullOrEmpty(PassportHelper.ExpireDate), l_end_time, PassportHelper.ExpireDate), l_ExpiredDateTime), l_ExpiredDateTime, l_ActivatedDateTime)
-            l_EndTime = l_expire_date_time.ToString("yyyy-MM-dd")
+            Dim l_EndTime As String = l_expire_date_time.ToString("yyyy-MM-dd")
 
-            Dim l_Licence As String = l_status
-            Dim l_Code As String = Utils.MD5("SALT_PREFIX_PLACEHOLDER" + l_UserName + "PDF5.0" + l_StartTime + l_EndTime + "319204" + l_Licence + "SALT_SUFFIX_PLACEHOLDER", 32)
+            Dim l_Code As String = Utils.MD5("SALT_PREFIX_PLACEHOLDER" + l_user_email + "PDF5.0" + l_StartTime + l_EndTime + "319204" + l_status + "SALT_SUFFIX_PLACEHOLDER", 32)
 
             Dim l_sb As New StringBuilder
-            l_sb.AppendLine("UserName:" & l_UserName & ";")
+            l_sb.AppendLine("UserName:" & l_user_email & ";")
             l_sb.AppendLine("StartTime:" & l_StartTime & ";")
             l_sb.AppendLine("EndTime:" & l_EndTime & ";")
-            l_sb.AppendLine("Licence:" & l_Licence & ";")
+            l_sb.AppendLine("Licence:" & l_status & ";")
             l_sb.AppendLine("Code:" & l_Code & ";")
 
-            Dim l_ShortContent_FullPath As String = Path.Combine(Zenvitor.CommUtilities.Config.UserAppDataPath, "cache")
+            Dim l_cache_file As String = Path.Combine(Zenvitor.CommUtilities.Config.UserAppDataPath, "cache")
 
-            If File.Exists(l_ShortContent_FullPath) Then
+            If File.Exists(l_cache_file) Then
                 Try
-                    File.Delete(l_ShortContent_FullPath)
+                    File.Delete(l_cache_file)
                 Catch ex As Exception
                 End Try
             End If
 
             For l_try = 1 To 10
                 Try
-                    IO.File.WriteAllText(l_ShortContent_FullPath, l_sb.ToString())
+                    IO.File.WriteAllText(l_cache_file, l_sb.ToString())
                     Exit For
                 Catch ex As Exception When l_try < 10
                     Thread.Sleep(100)
@@ -593,7 +588,6 @@ Public Class MainWindow
     End Function
 
     Private Function DetectParentProcess(total_interval As Long) As Boolean
-        Dim l_detect_parent_process As Boolean
         Dim l_is_exit As Boolean = False
         Try
             Dim l_process = Process.GetProcessById(Config.ParentProcessID)
@@ -610,10 +604,7 @@ Public Class MainWindow
         If (l_is_exit) Then
             Logger.Log.w("Exit core services")
             Application.Exit()
-            l_detect_parent_process = True
-        Else
-            l_detect_parent_process = False
         End If
-        Return l_detect_parent_process
+        Return l_is_exit
     End Function
 End Class
