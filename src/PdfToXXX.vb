@@ -146,7 +146,7 @@ Public Class PdfToXXX
                   "image-to-pdf"
                 ' This drops the 7-character "-to-pdf" suffix, so "word-to-pdf" shows as "WORD >>
                 ' PDF".
-                lblCaption.Text = $"{Action.Substring(0, Action.Length - 7).ToUpperInvariant}{" >> PDF"}"
+                lblCaption.Text = $"{Action.Substring(0, Action.Length - 7).ToUpperInvariant} >> PDF"
             Case Else
                 ' Substring(7) drops the first seven characters, so "pdf-to-excel" shows as "PDF
                 ' >> EXCEL". "ocr2" is shown as "OCR", and a Nothing Action yields "PDF >> ".
@@ -172,8 +172,7 @@ Public Class PdfToXXX
         If Result Is Nothing Then Return
         Dim couldFindFiles As String()
         If Result.State <> EnumState.Success Then
-            Dim m = String.Join(Environment.NewLine, errors)
-            Logger.Log.e(m)
+            Logger.Log.e(String.Join(Environment.NewLine, errors))
             Dim exception As String = Result.Exception?.ToString()
             If String.IsNullOrWhiteSpace(exception) Then
                 exception = Result.State.ToString()
@@ -307,14 +306,12 @@ Public Class PdfToXXX
                                             .OutputDir = Dst,
                                             .OutputType = PdfToWord.OutputType.Normal
                                        }
-                Exit Select
             Case enumActionType.ActionPdfToPpt
                 options.InnerOptions = New PdfToPPT.Options With {
                                             .ActionType = Actions.GetActionType(Action),
                                             .InputFiles = inFiles,
                                             .OutputDir = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionPdfToExcel
                 options.InnerOptions = New PdfToExcel.Options With {
                                             .ActionType = Actions.GetActionType(Action),
@@ -322,28 +319,24 @@ Public Class PdfToXXX
                                             .OutputDir = Dst,
                                             .OutputType = PdfToExcel.OutputType.XLSX
                                        }
-                Exit Select
             Case enumActionType.ActionPdfToHtml
                 options.InnerOptions = New PdfToHtml.Options With {
                                             .ActionType = Actions.GetActionType(Action),
                                             .InputFiles = inFiles,
                                             .OutputDir = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionPdfToText
                 options.InnerOptions = New PdfToText.Options With {
                                             .ActionType = Actions.GetActionType(Action),
                                             .InputFiles = inFiles,
                                             .OutputDir = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionPdfToImage
                 options.InnerOptions = New PdfToImage.Options With {
                                             .ActionType = Actions.GetActionType(Action),
                                             .InputFiles = inFiles,
                                             .OutputDir = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionOCR2
                 needOCR = True
                 options.InnerOptions = New OCR2.Options With {
@@ -352,7 +345,6 @@ Public Class PdfToXXX
                                             .SuggestedOutputFile = Dst,
                                              .Args = Zenvitor.CommUtilities.Utils.ParseJson("{""language"":""" & Langs & """, ""ranges"":""" & If(Ranges, "0") & """}")
                                             }
-                Exit Select
             ' For OCR and every to-PDF action, Dst is passed as SuggestedOutputFile rather than
             ' OutputDir, and needOCR is true.
             Case enumActionType.ActionWordToPdf
@@ -362,7 +354,6 @@ Public Class PdfToXXX
                                             .InputFiles = inFiles,
                                             .SuggestedOutputFile = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionExcelToPdf
                 needOCR = True
                 options.InnerOptions = New ExcelToPDF.Options With {
@@ -370,7 +361,6 @@ Public Class PdfToXXX
                                             .InputFiles = inFiles,
                                             .SuggestedOutputFile = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionPptToPdf
                 needOCR = True
                 options.InnerOptions = New PPTToPDF.Options With {
@@ -378,7 +368,6 @@ Public Class PdfToXXX
                                             .InputFiles = inFiles,
                                             .SuggestedOutputFile = Dst
                                        }
-                Exit Select
             Case enumActionType.ActionImageToPdf
                 needOCR = True
                 options.InnerOptions = New ImageToPDF.Options With {
@@ -386,7 +375,6 @@ Public Class PdfToXXX
                                             .InputFiles = inFiles,
                                             .SuggestedOutputFile = Dst
                                        }
-                Exit Select
         End Select
 
         ' The error list and progress are reset before every conversion.
