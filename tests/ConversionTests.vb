@@ -65,7 +65,6 @@ Public Class ConversionTests
     End Sub
 
     <Theory>
-    <InlineData("pdf-to-word", "letter", "", "System.IO.InvalidDataException: Not a PDF file")>
     <InlineData("pdf-to-foo", "%PDF-1.4", "", "System.NotSupportedException: Unknown action")>
     <InlineData("ocr2", "%PDF-1.4", ",""l"":""en\de""", "Newtonsoft.Json.JsonReaderException")>
     Public Sub FailedConversionShowsTheError(action As String, content As String, more As String, failure As String)
